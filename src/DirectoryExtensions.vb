@@ -1,0 +1,7 @@
+Module DirectoryExtensions
+    Public Function GetAppendedirectory(di As IO.DirectoryInfo, subdir As String) As IO.DirectoryInfo
+        Dim savedatadir As String = di.Parent.FullName
+        savedatadir = IO.Path.Combine(di.FullName, subdir)
+        Return New IO.DirectoryInfo(savedatadir)
+    End Function
+End Module
