@@ -1,4 +1,5 @@
 Module DirectoryExtensions
+    <System.Runtime.CompilerServices.Extension()>
     Public Function GetAppendedirectory(di As IO.DirectoryInfo, subdir As String) As IO.DirectoryInfo
         Dim savedatadir As String = di.Parent.FullName
         savedatadir = IO.Path.Combine(di.FullName, subdir)

@@ -651,7 +651,7 @@ Public Class DirectoryPathInfo
             Dim astr = GetFilescorrectextension()
             Dim allfiles As New List(Of FileInfo)
 
-            For Each str In astr
+            For Each str As String In astr
 
                 allfiles.Add(New FileInfo(str))
             Next
@@ -741,7 +741,7 @@ Public Class DirectoryPathInfo
             Get
                 Dim comma As Integer
                 Dim esstr = ""
-                For Each str In ExclusionList
+                For Each str As String In ExclusionList
                     If comma = 0 Then
                         esstr &= str
                     Else
@@ -756,7 +756,7 @@ Public Class DirectoryPathInfo
             Get
                 Dim comma As Integer
                 Dim esstr = ""
-                For Each str In Extensions
+                For Each str As String In Extensions
                     If comma = 0 Then
                         esstr &= str
                     Else
@@ -882,7 +882,7 @@ Public Class DirectoryPathInfo
             Dim astr = GetFilescorrectextension()
             Dim allfiles As New List(Of FileInfo)
 
-            For Each str In astr
+            For Each str As String In astr
 
                 allfiles.Add(New FileInfo(str))
             Next
@@ -925,7 +925,7 @@ Public Class DirectoryPathInfo
 
             Dim allfiles As New List(Of FileInfo)
             Dim fi As FileInfo
-            For Each str In astr
+            For Each str As String In astr
 
                 fi = New FileInfo(str)
                 If Not Me._AllExcludeFilesList.Contains(fi.Name) Then

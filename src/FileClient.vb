@@ -814,10 +814,10 @@ Public Class FileClient
             End Function
             Private Sub AppendEnc(encba As EncryptedBa)
                 encba.Decrypt()
-                ' _TotBytesrec already counts every byte of the current chunk, including bytes
-                ' still held in _lastBa. Example: file size 1000, received in 256-byte chunks.
-                ' After the fourth block the total is 1024, so 24 bytes are cut and 232 are kept.
-                Dim bytesbeyondlast = _TotBytesrec - _pd.FilesizeLong
+                ' Measured from the bytes already decrypted, as one chunk may hold several blocks.
+                ' Example: file size 1000. The fourth block would reach 1024, so 24 bytes are cut
+                ' and 232 are kept.
+                Dim bytesbeyondlast = Length + encba.Length - _pd.FilesizeLong
                 If bytesbeyondlast > 0 Then
                     ' A block lying entirely past the file size is cut to 0. It is then neither
                     ' appended nor counted in the progress totals.

@@ -8,4 +8,5 @@ Public Interface IFileServer
     Sub Init(dpi As DirectoryPathInfo, Optional logger As CR.Logging.ALogBase = Nothing, Optional frm As CR.Logging.IFormLogger = Nothing, Optional settings As ServerUploadSettings = Nothing)
     Sub ConnectandStart()
     Sub CloseandShutdown()
+    ReadOnly Property IsConnected As Boolean
 End Interface
