@@ -47,9 +47,11 @@ Namespace UpgraderApp
             End Using
         End Function
 
-        ''' <summary>Leaves the group an empty reply.</summary>
+        ''' <summary>Removes the group's stored reply.</summary>
         Public Sub ClearData(group As String)
-            SaveLastReceivedData(group, New ByteAppender)
+            Using key = Registry.CurrentUser.CreateSubKey(KEYPATH & "\LastReceived")
+                key.DeleteValue(group, False)
+            End Using
         End Sub
     End Class
 End Namespace
