@@ -42,7 +42,7 @@ Module Program
         Return 1
     End Function
 
-    ''' <summary>Runs until Enter, or until the client shuts the host down from below.</summary>
+    ''' <summary>Runs until Enter, or until the client's final shutdown of the host.</summary>
     Private Sub RunService(host As ServiceHost)
         Logging.UpgradeLogger.Inst.InitFormLogger(New ConsoleLogger)
         Dim service As New CombinedUpgraderServerClient(host)
@@ -73,8 +73,9 @@ Module Program
 
     Private Class ConsoleLogger
         Implements IFormLogger
+        ''' <summary>Leaves out the encrypted bytes that a logged message may end with.</summary>
         Public Sub DelegateSub(msg As String) Implements IFormLogger.DelegateSub
-            Console.WriteLine(msg)
+            Console.WriteLine(msg.Split({" extra Data "}, StringSplitOptions.None)(0))
         End Sub
     End Class
 
@@ -107,13 +108,13 @@ Module Program
 
         Public Sub Shutdown(wasfromBelow As Boolean) Implements FileClient.IGrandParent.Shutdown
             Console.WriteLine("shutdown, from below: " & wasfromBelow)
-            Stopped.Set()
         End Sub
         Public Sub AfterFileDataReceived(filename As String, currenttotal As Long, totalsize As Long) Implements FileClient.IGrandParent.AfterFileDataReceived
             Console.WriteLine(filename & " " & currenttotal & " of " & totalsize & " bytes")
         End Sub
         Public Sub AfterFinalShutdown() Implements FileClient.IGrandParent.AfterFinalShutdown
             Console.WriteLine("final shutdown")
+            Stopped.Set()
         End Sub
     End Class
 
