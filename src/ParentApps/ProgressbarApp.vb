@@ -1,5 +1,3 @@
-Imports SULogic.FileClient
-
 Namespace ParentApps
     ''' <summary>
     ''' The client inside the installer: it asks once for the application's files, checks that the

@@ -1,5 +1,4 @@
 Imports System.Threading
-Imports SULogic.FileClient
 
 Namespace ParentApps
     ''' <summary>
