@@ -29,7 +29,7 @@ Public Class BteAndFileFunctions
         Return needlesum1
     End Function
     ''' <summary>
-    ''' Compares byte by byte over the first file's length and stops after the 21st mismatch. The
+    ''' Compares byte by byte over the shorter file's length and stops after the 21st mismatch. The
     ''' same fd is filled in and returned; ErrorCompare is appended to, not reset.
     ''' </summary>
     Public Shared Function Comparetwofiles(fd As Filediffs) As  Filediffs
@@ -39,17 +39,16 @@ Public Class BteAndFileFunctions
         ' fi is Nothing when FileName1 does not exist, and FullName then throws.
         Dim stream1 As New FileStream(fd.fi.FullName, FileMode.Open, FileAccess.Read, FileShare.Read)
         Dim bt1 As Byte
-        Dim stream2 As New FileStream(filediffs1.fiother.FullName, FileMode.Open, FileAccess.Read, FileShare.Read)
         Dim bt2 As Byte
         Dim count As Integer
         Dim errorcount As Integer
 
         Using r1 = New BinaryReader(stream1)
+            Dim stream2 As New FileStream(filediffs1.fiother.FullName, FileMode.Open, FileAccess.Read, FileShare.Read)
             Using r2 = New BinaryReader(stream2)
-                ' Only the first file's length bounds the loop; a shorter second file makes
-                ' ReadByte throw EndOfStreamException.
+                ' The shorter file bounds the loop; the sizes below show any difference in length.
                 Do While r1.BaseStream.Position <
-                        r1.BaseStream.Length
+                        r1.BaseStream.Length AndAlso r2.BaseStream.Position < r2.BaseStream.Length
 
                     bt1 = r1.ReadByte
                     bt2 = r2.ReadByte

@@ -11,7 +11,7 @@ Imports CR.Logging
 ''' </summary>
 Public Class DirectoryPathInfo
 
-    Public Const DEFAULTPATH = "D\Program Files (x86)\PrirobexUpgrader"
+    Public Const DEFAULTPATH = "D:\Program Files (x86)\PrirobexUpgrader"
 
     Protected Shared _UpgraderSettingsPath As String
 
@@ -96,6 +96,7 @@ Public Class DirectoryPathInfo
                         Return New FileInfo(path)
                     Else
                         serr = " apptoshutdownblank"
+                        Return Nothing
                     End If
                 End If
             Next

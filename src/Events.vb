@@ -38,6 +38,7 @@ Public Class Events
 
 
                 logger.LogInDebug("not created " & eventname)
+                ev.Close()
                 Return Nothing
 
             End If
@@ -73,6 +74,7 @@ Public Class Events
 
 
                 ev.Set()
+                ev.Close()
                 MsgBox("ev was set")
 
 
@@ -103,6 +105,7 @@ Public Class Events
 
                 ' The event is AutoReset, so one Set releases one waiter.
                 ev.Set()
+                ev.Close()
                 logger.LogInDebug("ev was set")
                 'sleep three seconds before returning
                 Thread.Sleep(3000)

@@ -457,7 +457,6 @@ Public Class FileClient
                 Catch ex As Exception
                     revert = True
                     _Parent.LogException("testappStart", ex)
-                    Exit Sub
                 End Try
             Else
                 If Not emsg = "" Then
@@ -596,9 +595,9 @@ Public Class FileClient
                 If fileba.TotalBytesReceived Mod 768000 = 0 Then
                     _parent.LogInDebug(pd.FileName & " received " & Format(fileba.TotalBytesReceived, "n") & " bytes  of  file size " & Format(pd.FilesizeLong, "n"))
                 End If
-                ' A failed receive ends the loop. Whatever was decrypted so far is still written
-                ' by GetReplyCheckFileUpateTryReceive.
-                If Filedata Is Nothing Then Exit Do
+                ' A failed receive ends the transfer: the partial file is not written and no reply
+                ' is sent.
+                If Filedata Is Nothing Then Return Nothing
                 encba = Filedata.GetBa(Of EncryptedBa)()
             Loop
 
@@ -610,13 +609,15 @@ Public Class FileClient
             ' When nothing was decrypted, nothing is written and Nothing is returned, so no reply
             ' goes to the server.
             If fb.Length > 0 Then
-                CopyFileMoveold(fb, pd)
+                Dim copied = CopyFileMoveold(fb, pd)
                 ' FileUpload_Complete is queued with RunNow False. Checkevent therefore stores it,
                 ' and it runs from AfterSocketNormalClose once the socket has closed.
                 If pd.IsLastfile Then
                     sb.TryReceive = False
                     _parent._AppEventHandler.Checkevent(New AppEvent(EventTypes.FileUpload_Complete, pd, False, _parent))
                 End If
+                ' A file that was not kept or written is reported to the server as UploadFail.
+                If copied = 0 Then Return New BawithFileComplete(BuildFileUploadFail(pd.FileName, pd.Application).Buff)
                 Return BuildFileReceivedOK(pd.FileName, pd.Application, pd.IsUpgraderFiles, CBool(pd.IsLastfile))
 
             Else
@@ -654,9 +655,8 @@ Public Class FileClient
 
         End Function
         ''' <summary>
-        ''' An existing file is first copied into the LASTVERSION directory. If that copy fails, the
-        ''' method returns 0 and leaves the old file untouched. Otherwise it returns -1, even when
-        ''' the write itself fails and is only logged.
+        ''' An existing file is first copied into the LASTVERSION directory. If that copy or the
+        ''' write fails, the method logs it and returns 0; otherwise it returns -1.
         ''' </summary>
         Protected Overridable Function CopyFileMoveold(fileba As ByteAppender, pd As protocoldata) As Int32
             Dim parent = _parent
@@ -681,6 +681,7 @@ Public Class FileClient
                 End Using
             Catch ex As Exception
                 parent.LogException("BinaryWriter", ex)
+                Return 0
             End Try
             Return -1
         End Function

@@ -310,7 +310,7 @@ Public Class ProtocolBuilder
             Dim inc As Integer
             inc = CurrentTotal + ba.Length - Filesize
             If inc >= 0 Then
-                Return 256 - inc
+                Return ba.Length - inc
             End If
             Return -1
         End Function

@@ -90,8 +90,11 @@ Public Class ClientRegistrationServiceFuncs
                                                regcurdate)
 
                 creq.awaitreply = True
-                _con.SendBuff(creq)
-                _con.Close()
+                Try
+                    _con.SendBuff(creq)
+                Finally
+                    _con.Close()
+                End Try
                 Exit For
             Else
                 System.Threading.Thread.Sleep(10000)
@@ -146,12 +149,12 @@ Public Class ClientRegistrationServiceFuncs
             ba.Soc = soc
             Try
                 Dim mar = ba.Soc.BeginReceive(ba.Buff, 0, ba.Length, SocketFlags.None, Nothing, Nothing)
-                ' Waits with no timeout, so this blocks until data arrives or the socket fails.
-                If mar.AsyncWaitHandle.WaitOne Then
+                ' Waits at most TimeoutMS for data, as SendBuff does for the send.
+                If mar.AsyncWaitHandle.WaitOne(_settings.TimeoutMS, False) Then
                     ' Zero bytes means the peer closed the connection.
                     If (ba.EndReceive(mar) = 0) Then
                         Handlefail(ba, "TryReceiveData")
-                        Return ba
+                        Return Nothing
                     End If
                     If LogReadandWrite Then
                         LogMe("received " & ba.GetMixedByteString)
@@ -161,7 +164,7 @@ Public Class ClientRegistrationServiceFuncs
                 Else
                     ba.Result = ResultType.TimeOut
                     Handlefail(ba, "TryReceiveData")
-                    Return ba
+                    Return Nothing
                 End If
             Catch ex As RegistrationException
                 ' Registration exceptions go to the caller. Any other error is logged and gives
@@ -206,6 +209,8 @@ Public Class ClientRegistrationServiceFuncs
                 End If
 
             Next
+            ' A reply still incomplete here is dropped, so the next connection starts afresh.
+            LastRd = Nothing
             ' Always returns Nothing. The reply takes effect through UpdateRegistryCheck, not
             ' through the return value.
             Return Nothing

@@ -13,9 +13,9 @@ Public Class FileServerTests
     End Sub
 
     ''' <summary>Starts the server on its settings, then saves the client's settings, as two machines would hold them.</summary>
-    Private Function StartServerAndClient(serverUpgrader As String, clientUpgrader As String, host As RecordingHost) As Tuple(Of ParentApps.ServerInServiceApp, RecordingParent)
+    Private Function StartServerAndClient(serverUpgrader As String, clientUpgrader As String, host As RecordingHost, Optional serverLog As MessageLog = Nothing) As Tuple(Of ParentApps.ServerInServiceApp, RecordingParent)
         SaveDirectorySettings(_serverApp, serverUpgrader)
-        Dim server = StartServer(_port)
+        Dim server = StartServer(_port, serverLog)
         Dim clientSettings = SaveDirectorySettings(_clientApp, clientUpgrader)
         clientSettings.DirectoryList.Add(New DirectoryPathInfo.DirectoryFiles(NewFolder(), "Other.exe"))
         Dim serr = ""
@@ -46,6 +46,60 @@ Public Class FileServerTests
         Assert.Equal("Client_FilesReady FileUpload_Complete", started.Item2.Kinds())
         Assert.Equal(1000 + New FileInfo(NewerAssembly).Length, host.TotalSize)
         Assert.Equal(host.TotalSize, host.LastTotal)
+    End Sub
+
+    <Fact>
+    Public Sub AFileThatCannotBeKeptIsReportedAsAnUploadFail()
+        File.Copy(NewerAssembly, Path.Combine(_serverApp, "MyApp.exe"))
+        File.Copy(OlderAssembly, Path.Combine(_clientApp, "MyApp.exe"))
+        File.WriteAllText(Path.Combine(_clientApp, "LastVersion"), "a file where the LastVersion folder goes")
+        Dim serverLog As New MessageLog
+        Dim started = StartServerAndClient(NewFolder(), NewFolder(), New RecordingHost, serverLog)
+        Try
+            started.Item2.ConnectandStart()
+            WaitFor(Function() serverLog.Has("received UploadFail"))
+        Finally
+            started.Item1.ShutDown()
+        End Try
+
+        Assert.False(serverLog.Has("received File_Received_OK"))
+        Assert.Equal(File.ReadAllBytes(OlderAssembly), File.ReadAllBytes(Path.Combine(_clientApp, "MyApp.exe")))
+    End Sub
+
+    <Fact>
+    Public Sub AConnectionLostWithinAFileLeavesTheInstalledFile()
+        Dim sent As New FileInfo(Path.Combine(_serverApp, "MyApp.exe"))
+        File.WriteAllBytes(sent.FullName, New Byte(999) {})
+        File.Copy(OlderAssembly, Path.Combine(_clientApp, "MyApp.exe"))
+        Dim listener As New Net.Sockets.TcpListener(Net.IPAddress.Loopback, _port)
+        listener.Start()
+        Dim server = Task.Run(Sub()
+                                  Using client = listener.AcceptTcpClient(), stream = client.GetStream()
+                                      Dim request(1999) As Byte
+                                      stream.Read(request, 0, request.Length)
+                                      Dim ready = Protocol.ProtocolBuilder.BuildFileAreReadyReply(1000, "MyApp")
+                                      stream.Write(ready.Buff, 0, ready.Length)
+                                      stream.Read(request, 0, request.Length)
+                                      Dim blocks As New EncryptedBa(File.ReadAllBytes(sent.FullName))
+                                      blocks.Encrypt()
+                                      Dim firstBlockOnly = Protocol.ProtocolBuilder.BuildFileSend(sent, True, 1000, "MyApp")
+                                      firstBlockOnly.Append(blocks.Buff.Take(256).ToArray())
+                                      stream.Write(firstBlockOnly.Buff, 0, firstBlockOnly.Length)
+                                  End Using
+                              End Sub)
+        SaveDirectorySettings(_clientApp, NewFolder())
+        SaveClientSettings(_port)
+        Dim parent As New RecordingParent
+        parent.Init(New RecordingHost, Nothing, Nothing)
+        Try
+            parent.ConnectandStart()
+            server.Wait()
+        Finally
+            listener.Stop()
+        End Try
+
+        Assert.Equal(File.ReadAllBytes(OlderAssembly), File.ReadAllBytes(Path.Combine(_clientApp, "MyApp.exe")))
+        Assert.Equal("Client_FilesReady", parent.Kinds())
     End Sub
 
     <Fact>

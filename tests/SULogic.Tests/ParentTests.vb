@@ -130,14 +130,16 @@ Public Class ParentTests
         Assert.Equal(1, host.FinalShutdowns)
     End Sub
 
-    <Fact>
-    Public Sub InstallerRevertsAnApplicationThatDoesNotStart()
+    <Theory>
+    <InlineData("MyApp")>
+    <InlineData("NoSuchApp")>
+    Public Sub InstallerRevertsAnApplicationThatDoesNotStart(applicationToShutDown As String)
         File.Copy(OlderAssembly, Path.Combine(_serverApp, "MyApp.exe"))
         File.Copy(NewerAssembly, Path.Combine(_clientApp, "MyApp.exe"))
         SaveDirectorySettings(_serverApp, NewFolder())
         Dim server = StartServer(_port)
         Dim clientSettings = SaveDirectorySettings(_clientApp, NewFolder())
-        clientSettings.DirectoryList(0).ApplicationToShutDown = "MyApp"
+        clientSettings.DirectoryList(0).ApplicationToShutDown = applicationToShutDown
         Dim serr = ""
         clientSettings.Serialise(serr)
         SaveClientSettings(_port)

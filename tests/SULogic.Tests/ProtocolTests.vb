@@ -30,6 +30,7 @@ Public Class ProtocolTests
         Dim basic As New ProtocolBuilder.protocoldata(ProtocolBuilder.BuildBasicReply(MSGTypes.Wrong_Client_Type))
         Assert.StartsWith("Wrong_Client_Type", basic.ToString)
         Assert.False(ProtocolBuilder.IsValidProtocol(New ByteAppender(New Byte() {0, 44})))
+        Assert.Equal(60, New ProtocolBuilder.protocoldata(60).GetCut(New ByteAppender(New Byte(99) {})))
     End Sub
 
     <Fact>
@@ -44,6 +45,11 @@ Public Class ProtocolTests
         diffs.GetResults()
         Assert.Equal(" error at 1 bt1 100 bt2 101" & vbCrLf, diffs.ErrorCompare)
         Assert.Equal({305L, 306L, 3L}, {diffs.checkbyts1, diffs.checkbyts2, CLng(diffs.FileSizeone)})
+        File.WriteAllBytes(b, New Byte() {200, 101})
+        Dim shorter As New BteAndFileFunctions.Filediffs(a, b)
+        shorter.GetResults()
+        Assert.Equal(" error at 1 bt1 100 bt2 101" & vbCrLf, shorter.ErrorCompare)
+        Assert.Equal(2, shorter.FileSizeTwo)
 
         Dim big = Path.Combine(folder, "big.bin")
         File.WriteAllBytes(big, Enumerable.Repeat(CByte(255), 1000).ToArray())

@@ -57,6 +57,37 @@ Public Class RegistrationTests
         Assert.Null(New UpgraderApp.Reg().GetLastReceived(_group, msg))
     End Sub
 
+    ''' <summary>The server's first connection gets part of a reply, its second none, its third the refusal.</summary>
+    <Fact>
+    Public Sub PartOfAReplyOrNoneLeavesTheNextReplyWhole()
+        Dim port = FreePort()
+        Dim listener As New Net.Sockets.TcpListener(Net.IPAddress.Loopback, port)
+        listener.Start()
+        Dim server = Task.Run(Sub()
+                                  For Each reply In {RefusingRegistrationServer.Refusal().Take(5).ToArray(), Nothing, RefusingRegistrationServer.Refusal()}
+                                      Using client = listener.AcceptTcpClient(), stream = client.GetStream()
+                                          Dim request(1999) As Byte
+                                          stream.Read(request, 0, request.Length)
+                                          If reply Is Nothing Then stream.Read(request, 0, request.Length) Else stream.Write(reply, 0, reply.Length)
+                                      End Using
+                                  Next
+                              End Sub)
+        Dim host As New RegistrationHost
+        Dim checker = NewChecker(port, host)
+        Dim checks = Task.Run(Sub()
+                                  For i = 1 To 3
+                                      Assert.Throws(Of RegistrationException)(Sub() checker.TryRegister())
+                                  Next
+                              End Sub)
+        Try
+            Assert.True(checks.Wait(60000), "a silent server held the check")
+        Finally
+            listener.Stop()
+        End Try
+
+        Assert.Equal({"UnknownRegStatus", "UnknownRegStatus", "Require_connection_to_website"}, host.Statuses)
+    End Sub
+
     <Fact>
     Public Sub CheckregWithNothingStoredReportsUnknownAndDeregisterClears()
         Dim host As New RegistrationHost

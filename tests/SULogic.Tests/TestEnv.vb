@@ -73,10 +73,10 @@ Public Module TestEnv
 
     Public Sub WaitFor(condition As Func(Of Boolean), Optional seconds As Integer = 30)
         Dim until = Now.AddSeconds(seconds)
-        Do Until condition() OrElse Now > until
+        Do Until condition()
+            Assert.True(Now <= until, "timed out")
             Thread.Sleep(50)
         Loop
-        Assert.True(condition(), "timed out")
     End Sub
 
     ''' <summary>Keeps every message logged.</summary>
