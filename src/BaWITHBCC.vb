@@ -12,13 +12,13 @@ Public Class BaWITHBCC
     ''' Same mod 100000 byte sum as GetCheckBytes, taken over _buff.
     ''' </summary>
     Public Function GetByteCheck() As Integer
-        Dim [tO] As Integer
+        Dim sum As Integer
 
         For Each bt As Byte In _buff
-            [tO] += bt
-            [tO] = [tO] Mod 100000
+            sum += bt
+            sum = sum Mod 100000
         Next
-        Return [tO]
+        Return sum
 
     End Function
 

@@ -41,19 +41,19 @@ Public Class ProtocolTests
         File.WriteAllBytes(a, New Byte() {200, 100, 5})
         File.WriteAllBytes(b, New Byte() {200, 101, 5})
 
-        Dim diffs As New BteAndFileFunctions.Filediffs(a, b)
+        Dim diffs As New ByteAndFileFunctions.Filediffs(a, b)
         diffs.GetResults()
         Assert.Equal(" error at 1 bt1 100 bt2 101" & vbCrLf, diffs.ErrorCompare)
         Assert.Equal({305L, 306L, 3L}, {diffs.checkbyts1, diffs.checkbyts2, CLng(diffs.FileSizeone)})
         File.WriteAllBytes(b, New Byte() {200, 101})
-        Dim shorter As New BteAndFileFunctions.Filediffs(a, b)
+        Dim shorter As New ByteAndFileFunctions.Filediffs(a, b)
         shorter.GetResults()
         Assert.Equal(" error at 1 bt1 100 bt2 101" & vbCrLf, shorter.ErrorCompare)
         Assert.Equal(2, shorter.FileSizeTwo)
 
         Dim big = Path.Combine(folder, "big.bin")
         File.WriteAllBytes(big, Enumerable.Repeat(CByte(255), 1000).ToArray())
-        Assert.Equal(55000, BteAndFileFunctions.GetCheckBytes(New FileInfo(big)))
+        Assert.Equal(55000, ByteAndFileFunctions.GetCheckBytes(New FileInfo(big)))
         Assert.Equal(55000, ProtocolBuilder.GetCheckBytes(New FileInfo(big)))
         Dim withCheck As New BaWITHBCC
         withCheck.Append(File.ReadAllBytes(big))

@@ -1,6 +1,6 @@
 Imports System.IO
 
-Public Class BteAndFileFunctions 
+Public Class ByteAndFileFunctions 
 
  
 
@@ -14,19 +14,18 @@ Public Class BteAndFileFunctions
         ' meanwhile.
         Dim stream1 As New FileStream(fi.FullName, FileMode.Open, FileAccess.Read, FileShare.Read)
 
-        Dim BTeRead = New Byte(0) {}
-        Dim needlesum1 As Integer
+        Dim sum As Integer
         Using r1 = New BinaryReader(stream1)
             Do While r1.BaseStream.Position < r1.BaseStream.Length
 
 
-                needlesum1 += r1.ReadByte
+                sum += r1.ReadByte
 
 
-                needlesum1 = needlesum1 Mod 100000
+                sum = sum Mod 100000
             Loop
         End Using
-        Return needlesum1
+        Return sum
     End Function
     ''' <summary>
     ''' Compares byte by byte over the shorter file's length and stops after the 21st mismatch. The
@@ -35,7 +34,6 @@ Public Class BteAndFileFunctions
     Public Shared Function Comparetwofiles(fd As Filediffs) As  Filediffs
 
 
-        Dim filediffs1 = fd
         ' fi is Nothing when FileName1 does not exist, and FullName then throws.
         Dim stream1 As New FileStream(fd.fi.FullName, FileMode.Open, FileAccess.Read, FileShare.Read)
         Dim bt1 As Byte
@@ -44,7 +42,7 @@ Public Class BteAndFileFunctions
         Dim errorcount As Integer
 
         Using r1 = New BinaryReader(stream1)
-            Dim stream2 As New FileStream(filediffs1.fiother.FullName, FileMode.Open, FileAccess.Read, FileShare.Read)
+            Dim stream2 As New FileStream(fd.fiother.FullName, FileMode.Open, FileAccess.Read, FileShare.Read)
             Using r2 = New BinaryReader(stream2)
                 ' The shorter file bounds the loop; the sizes below show any difference in length.
                 Do While r1.BaseStream.Position <
@@ -66,13 +64,12 @@ Public Class BteAndFileFunctions
 
         End Using
         ' CInt throws OverflowException for files over Integer.MaxValue bytes.
-        fd.FileSizeone = CInt(filediffs1.fi.Length)
-        fd.FileSizeTwo = CInt(filediffs1.fiother.Length)
+        fd.FileSizeone = CInt(fd.fi.Length)
+        fd.FileSizeTwo = CInt(fd.fiother.Length)
 
         ' Each checksum reopens and rereads its whole file.
-        fd.checkbyts1 = GetCheckBytes(filediffs1.fi)
-        fd.checkbyts2 = GetCheckBytes(filediffs1.fiother)
-        filediffs1 = Nothing
+        fd.checkbyts1 = GetCheckBytes(fd.fi)
+        fd.checkbyts2 = GetCheckBytes(fd.fiother)
         Return fd
 
 
