@@ -12,7 +12,7 @@ Public Class FileClient
     ''' Runs CreateEventwait, which blocks until the named event returns.
     ''' </summary>
     Friend tskCreateEvntWait As New Tasks.Task(AddressOf CreateEventwait)
-    Friend wassutdownbyevent As Boolean
+    Friend wasShutdownByEvent As Boolean
     Private _FileReceiver As New FileReceiver(Me)
     Private Const SHOULD_SPLIT As Boolean = False
     Private Const ETX As Byte = 3
@@ -24,7 +24,7 @@ Public Class FileClient
         ' Only when EventCreated comes back True is the shutdown recorded and EventSignaled raised
         ' to run immediately.
         If EventCreated Then
-            wassutdownbyevent = True
+            wasShutdownByEvent = True
             _AppEventHandler.Checkevent(New AppEvent(EventTypes.EventSignaled, Nothing, True, Me))
         End If
         LogInDebug("finished CreateEventwait")
@@ -112,7 +112,7 @@ Public Class FileClient
         ' Ends the receive loop after the current message has been handled.
         sb.TryReceive = False
     End Sub
-    Friend ReadOnly Property ApEventHdler As ApplicationEventHandler
+    Friend ReadOnly Property AppEventHandler As ApplicationEventHandler
         Get
             Return _AppEventHandler
         End Get
@@ -131,7 +131,7 @@ Public Class FileClient
     Public ShutDowntype As EventTypes = EventTypes.Not_Set
     Public Property TestDirectoryPath As String = ""
 
-    Private _dPI1 As DirectoryPathInfo
+    Private _dpi As DirectoryPathInfo
 
     Public Enum EventTypes
         Not_Set
@@ -158,11 +158,11 @@ Public Class FileClient
 
     End Sub
     Public Function GetApplicationToShutDown(ApplicationName As String, isupgraderFiles As Boolean) As String
-        Return _dPI1.GetApplicationToShutDown(ApplicationName, isupgraderFiles)
+        Return _dpi.GetApplicationToShutDown(ApplicationName, isupgraderFiles)
     End Function
 
     Public Function GetApplicationDirectory(appname As String) As String
-        Return _dPI1.GetApplicationDirectory(appname)
+        Return _dpi.GetApplicationDirectory(appname)
     End Function
     Public Function GetServiceName(appname As String) As String
         If DPI IsNot Nothing Then
@@ -198,18 +198,18 @@ Public Class FileClient
         ' Returns Nothing when DPI or the request arguments are missing. SendfileRequest then
         ' sends nothing.
         If DPI Is Nothing Then Return Nothing
-        Dim progareArgs As BuilderArgs
+        Dim requestArgs As BuilderArgs
         If Not isupgrader Then
-            progareArgs = DPI.GetFileRequestArgs(applicationName, TestDirectoryPath)
+            requestArgs = DPI.GetFileRequestArgs(applicationName, TestDirectoryPath)
         Else
-            If IS_TEST Then progareArgs = DPI.Upgrader.GetFileRequestArgs(DPI.Upgrader.TestDirectoryPath) Else progareArgs = DPI.Upgrader.GetFileRequestArgs("")
+            If IS_TEST Then requestArgs = DPI.Upgrader.GetFileRequestArgs(DPI.Upgrader.TestDirectoryPath) Else requestArgs = DPI.Upgrader.GetFileRequestArgs("")
         End If
-        If progareArgs Is Nothing Then Return Nothing
+        If requestArgs Is Nothing Then Return Nothing
         Dim Ba As ByteAppender
         If Not isupgrader Then
-            Ba = protocolbuilder.BuildAreFilesReadyRequest(progareArgs)
+            Ba = protocolbuilder.BuildAreFilesReadyRequest(requestArgs)
         Else
-            Ba = Upgrader.BuildAreFilesReadyRequest(progareArgs)
+            Ba = Upgrader.BuildAreFilesReadyRequest(requestArgs)
         End If
         LogInDebug("GetFileRequest  " & Ba.ToString)
         Return Ba
@@ -285,11 +285,11 @@ Public Class FileClient
     ''' </summary>
     Public Property DPI As DirectoryPathInfo
         Get
-            If _dPI1 Is Nothing Then _dPI1 = DirectoryPathInfo.Deserialise
-            Return _dPI1
+            If _dpi Is Nothing Then _dpi = DirectoryPathInfo.Deserialise
+            Return _dpi
         End Get
         Set(value As DirectoryPathInfo)
-            _dPI1 = value
+            _dpi = value
         End Set
     End Property
     Public Class AppEvent
@@ -359,11 +359,11 @@ Public Class FileClient
         Public Sub StartService()
             Dim service = GetServiceName()
             If service = "" Then Exit Sub
-            Dim jj As Boolean
-            _Parent._parent.Trystartupservice(service, jj)
-            ' When Trystartupservice sets jj, the previous version is restored and any error
+            Dim failed As Boolean
+            _Parent._parent.Trystartupservice(service, failed)
+            ' When Trystartupservice sets failed, the previous version is restored and any error
             ' message is logged.
-            If jj Then
+            If failed Then
                 Dim emsg = ""
                 _Parent.DPI.RevertToPrevious(Pd.IsUpgraderFiles, Pd.Application, emsg)
                 If Not emsg = "" Then
@@ -371,12 +371,12 @@ Public Class FileClient
                 End If
             End If
         End Sub
-        Public Sub FullShutddownWithProgressBarStart(bstartUpgradeProcess As Boolean)
+        Public Sub FullShutdownWithProgressBarStart(bstartUpgradeProcess As Boolean)
 
             Dim Parent = _Parent
 
             ' Flagged before the socket closes and before Shutdown is called.
-            Parent._parent.GrandParentwasshutsownfromBelow = True
+            Parent._parent.GrandParentWasShutdownFromBelow = True
             Parent.CloseSocket()
             Parent._FileReceiver.WaitforCopyingthreadFinishandClose()
             Parent._parent.StopClientsendThread()
@@ -562,8 +562,7 @@ Public Class FileClient
         Public Function ReceiveFile2(sb As SockBuff, pd As protocoldata) As BawithFileComplete
             If _firstFilepd Is Nothing Then _firstFilepd = pd
 
-            Dim Filedata = sb
-            Filedata = _parent.Receive(Of EncryptedBa)(pd.FilesizeLong)
+            Dim received = _parent.Receive(Of EncryptedBa)(pd.FilesizeLong)
             Dim encba = pd.ExtraData(Of EncryptedBa)()
             Dim fileba As New FileBytes(pd, _parent, Me)
             Dim sofar As Long
@@ -573,14 +572,14 @@ Public Class FileClient
                     _parent.LogInDebug(pd.FileName & " received " & Format(fileba.TotalBytesReceived, "n") & " bytes  of  file size " & Format(pd.FilesizeLong, "n"))
                 End If
                 If encba Is Nothing Then Exit Do
-                encba = Filedata.GetBaAt(Of EncryptedBa)(sofar, 256)
+                encba = received.GetBaAt(Of EncryptedBa)(sofar, 256)
             Loop
-            Return GetReplyCheckFileUpateTryReceive(Filedata, fileba, pd)
+            Return GetReplyCheckFileUpdateTryReceive(received, fileba, pd)
         End Function
         Public Function ReceiveFile(sb As SockBuff, pd As protocoldata) As BawithFileComplete
             If _firstFilepd Is Nothing Then _firstFilepd = pd
 
-            Dim Filedata = sb
+            Dim received = sb
             Dim encba = pd.ExtraData(Of EncryptedBa)()
             Dim bytesfromba As Int32
             Dim fileba As New FileBytes(pd, _parent, Me)
@@ -589,7 +588,7 @@ Public Class FileClient
             Do
                 bytesfromba = fileba.HandleBa(encba)
                 If fileba.TotalBytesReceived >= pd.FilesizeLong Then Exit Do
-                Filedata = _parent.Receive(Of EncryptedBa)(bytesfromba)
+                received = _parent.Receive(Of EncryptedBa)(bytesfromba)
                 ' Progress is logged only when the total is an exact multiple of 768000 (3000
                 ' blocks of 256).
                 If fileba.TotalBytesReceived Mod 768000 = 0 Then
@@ -597,15 +596,15 @@ Public Class FileClient
                 End If
                 ' A failed receive ends the transfer: the partial file is not written and no reply
                 ' is sent.
-                If Filedata Is Nothing Then Return Nothing
-                encba = Filedata.GetBa(Of EncryptedBa)()
+                If received Is Nothing Then Return Nothing
+                encba = received.GetBa(Of EncryptedBa)()
             Loop
 
-            Return GetReplyCheckFileUpateTryReceive(Filedata, fileba, pd)
+            Return GetReplyCheckFileUpdateTryReceive(received, fileba, pd)
         End Function
 
 
-        Public Function GetReplyCheckFileUpateTryReceive(sb As SockBuff, fb As FileBytes, pd As protocoldata) As BawithFileComplete
+        Public Function GetReplyCheckFileUpdateTryReceive(sb As SockBuff, fb As FileBytes, pd As protocoldata) As BawithFileComplete
             ' When nothing was decrypted, nothing is written and Nothing is returned, so no reply
             ' goes to the server.
             If fb.Length > 0 Then
@@ -765,7 +764,7 @@ Public Class FileClient
         Public Class FileBytes
             Inherits BaWITHBCC
             Private _lastBa As New EncryptedBa
-            Private _TotBytesrec As Int64
+            Private _totalBytesReceived As Int64
             Private _pd As protocoldata
             Private _fc As FileClient
             Private _parent As FileReceiver
@@ -787,7 +786,7 @@ Public Class FileClient
             Public Function HandleBa(encba As EncryptedBa, Optional bytesreceived As Int32 = -1) As Int32
                 If encba Is Nothing Then Return 256
                 If bytesreceived = -1 Then bytesreceived = encba.Length
-                _TotBytesrec += bytesreceived
+                _totalBytesReceived += bytesreceived
                 ' Fast path: a full 256-byte chunk with no partial block pending is decrypted as
                 ' is. A chunk whose length was passed explicitly takes this path only when that
                 ' length is 256.
@@ -799,8 +798,8 @@ Public Class FileClient
                 While encba.Length > 0
                     Dim extra = Math.Min(encba.Length, 256 - _lastBa.Length)
                     If extra > 0 Then
-                        Dim ebb = encba.RemoveStart1(Of EncryptedBa)(extra) 'NEED TO DECRYPT ON WAY OUT
-                        _lastBa.Append(ebb)
+                        Dim part = encba.RemoveStart1(Of EncryptedBa)(extra)
+                        _lastBa.Append(part)
                         If _lastBa.Length = 256 Then
                             AppendEnc(_lastBa)
                             _lastBa = New EncryptedBa
@@ -835,7 +834,7 @@ Public Class FileClient
             End Sub
             Public ReadOnly Property TotalBytesReceived As Int64
                 Get
-                    Return _TotBytesrec
+                    Return _totalBytesReceived
                 End Get
             End Property
         End Class

@@ -11,7 +11,7 @@ Namespace ParentApps
 
         Public Property Parent As FileClient.IGrandParent
         ''' <summary>Set once the client has shut the grandparent down itself.</summary>
-        Public Property GrandParentwasshutsownfromBelow As Boolean
+        Public Property GrandParentWasShutdownFromBelow As Boolean
 
         Public Sub Init(grandparent As FileClient.IGrandParent, frm As IFormLogger, dpi As DirectoryPathInfo)
             Parent = grandparent
@@ -23,7 +23,7 @@ Namespace ParentApps
         Public MustOverride Sub ReactToEvent(e As FileClient.AppEvent)
 
         Public Sub ShutDownExternal()
-            _fileClient.ApEventHdler.SetExternalShutdown()
+            _fileClient.AppEventHandler.SetExternalShutdown()
         End Sub
 
         Public Overridable Sub StopClientsendThread()

@@ -19,9 +19,9 @@ Namespace ParentApps
                 Case EventTypes.FileUpload_Complete
                     e.TestAppStart()
                     e.StartService()
-                    e.FullShutddownWithProgressBarStart(False)
+                    e.FullShutdownWithProgressBarStart(False)
                 Case EventTypes.Client_FilesNotReady, EventTypes.No_Files_Available, EventTypes.Socket_Fail, EventTypes.Not_Set
-                    e.FullShutddownWithProgressBarStart(False)
+                    e.FullShutdownWithProgressBarStart(False)
             End Select
         End Sub
     End Class

@@ -47,9 +47,9 @@ Namespace ParentApps
                     e.SetWaitHandle()
                     e.KillApplication()
                     e.Stopservice()
-                    e.FullShutddownWithProgressBarStart(True)
+                    e.FullShutdownWithProgressBarStart(True)
                 Case EventTypes.EventSignaled
-                    e.FullShutddownWithProgressBarStart(True)
+                    e.FullShutdownWithProgressBarStart(True)
             End Select
         End Sub
     End Class

@@ -35,7 +35,7 @@ Public Class CombinedUpgraderServerClient
     Public Sub Stopme()
         ' A client that already shut down from below is not shut down again; the server is always
         ' shut down.
-        If Not _UpgraderClientApp.GrandParentwasshutsownfromBelow Then
+        If Not _UpgraderClientApp.GrandParentWasShutdownFromBelow Then
             _UpgraderClientApp.ShutDownExternal()
         End If
         _serverApp.ShutDown()
