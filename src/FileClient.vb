@@ -572,7 +572,7 @@ Public Class FileClient
                     _parent.LogInDebug(pd.FileName & " received " & Format(fileba.TotalBytesReceived, "n") & " bytes  of  file size " & Format(pd.FilesizeLong, "n"))
                 End If
                 If encba Is Nothing Then Exit Do
-                encba = received.GetBaAt(Of EncryptedBa)(sofar, 256)
+                encba = received.GetBaAt(Of EncryptedBa)(sofar, EncryptedBa.BLOCKSIZE)
             Loop
             Return GetReplyCheckFileUpdateTryReceive(received, fileba, pd)
         End Function
@@ -784,23 +784,23 @@ Public Class FileClient
             ''' and returns 212.
             ''' </summary>
             Public Function HandleBa(encba As EncryptedBa, Optional bytesreceived As Int32 = -1) As Int32
-                If encba Is Nothing Then Return 256
+                If encba Is Nothing Then Return EncryptedBa.BLOCKSIZE
                 If bytesreceived = -1 Then bytesreceived = encba.Length
                 _totalBytesReceived += bytesreceived
                 ' Fast path: a full 256-byte chunk with no partial block pending is decrypted as
                 ' is. A chunk whose length was passed explicitly takes this path only when that
                 ' length is 256.
-                If bytesreceived = 256 And (_lastBa.Length = 0) Then
+                If bytesreceived = EncryptedBa.BLOCKSIZE And (_lastBa.Length = 0) Then
                     AppendEnc(encba)
-                    Return 256
+                    Return EncryptedBa.BLOCKSIZE
                 End If
 
                 While encba.Length > 0
-                    Dim extra = Math.Min(encba.Length, 256 - _lastBa.Length)
+                    Dim extra = Math.Min(encba.Length, EncryptedBa.BLOCKSIZE - _lastBa.Length)
                     If extra > 0 Then
                         Dim part = encba.RemoveStart1(Of EncryptedBa)(extra)
                         _lastBa.Append(part)
-                        If _lastBa.Length = 256 Then
+                        If _lastBa.Length = EncryptedBa.BLOCKSIZE Then
                             AppendEnc(_lastBa)
                             _lastBa = New EncryptedBa
                         End If
@@ -810,7 +810,7 @@ Public Class FileClient
                 End While
                 ' Returns 256 when the last chunk ended exactly on a block boundary, so the caller
                 ' then asks for a whole block.
-                Return 256 - _lastBa.Length
+                Return EncryptedBa.BLOCKSIZE - _lastBa.Length
             End Function
             Private Sub AppendEnc(encba As EncryptedBa)
                 encba.Decrypt()
