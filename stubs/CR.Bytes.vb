@@ -35,10 +35,6 @@ Namespace CR.Bytes
         Public Sub Append(b As Byte)
             Append(New Byte() {b})
         End Sub
-        ''' <summary>One byte, as the message codes are written: Append(13) adds the byte 13.</summary>
-        Public Sub Append(code As Integer)
-            Append(CByte(code))
-        End Sub
         Public Sub Append(str As String)
             Append(Encoding.UTF8.GetBytes(If(str, "")))
         End Sub

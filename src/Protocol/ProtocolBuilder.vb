@@ -8,19 +8,17 @@ Public Class ProtocolBuilder
     End Function
     Public Shared Function GetCheckBytes(fi As IO.FileInfo) As Integer
         Dim fileStream As New IO.FileStream(fi.FullName, IO.FileMode.Open, IO.FileAccess.Read, IO.FileShare.Read)
-        Dim bi As Byte()
-        ReDim bi(0)
-        Dim byetecheck As Integer = 0
+        Dim byteCheck As Integer = 0
         Dim flen As Long = fileStream.Length
         Dim i As Long = 0
         Using reader As New IO.BinaryReader(fileStream)
             While (i < flen)
-                byetecheck += reader.ReadByte()
-                byetecheck = byetecheck Mod 100000
+                byteCheck += reader.ReadByte()
+                byteCheck = byteCheck Mod 100000
                 i += 1
             End While
         End Using
-        Return byetecheck
+        Return byteCheck
     End Function
     Public Shared Function BuildBasicReply(msgtype As MSGTypes) As CR.Bytes.ByteAppender
         Dim ba As New CR.Bytes.ByteAppender()
@@ -39,7 +37,7 @@ Public Class ProtocolBuilder
 
     Public Shared Function BuildFilesNoFilesAvailableReply(Application As String) As CR.Bytes.ByteAppender
         Dim ba As New CR.Bytes.ByteAppender()
-        ba.Append(13)
+        ba.Append(CByte(MSGTypes.No_Files_Available))
         ba.Append(",")
         ba.Append(Application & ",")
         ba.Append(",")
@@ -65,13 +63,13 @@ Public Class ProtocolBuilder
         Return True
 
     End Function
-    Public Shared Function BuildFileReceivedOK(filename As String, Application As String, Optional wasupgradrfiles As Boolean = False, Optional waslastfile As Boolean = False) As BawithFileComplete
+    Public Shared Function BuildFileReceivedOK(filename As String, Application As String, Optional wasUpgraderFiles As Boolean = False, Optional waslastfile As Boolean = False) As BawithFileComplete
         Dim ba As New BawithFileComplete()
         ba.WasLastFile = waslastfile
-        If Not wasupgradrfiles Then
-            ba.Append(11)
+        If Not wasUpgraderFiles Then
+            ba.Append(CByte(MSGTypes.File_Received_OK))
         Else
-            ba.Append(16)
+            ba.Append(CByte(MSGTypes.UpgradeFile_Received_OK))
         End If
         ba.Append(",")
         ba.Append(Application & ",")
@@ -87,7 +85,7 @@ Public Class ProtocolBuilder
 
     Public Shared Function BuildFileUploadFail(filename As String, Application As String) As CR.Bytes.ByteAppender
         Dim ba As New CR.Bytes.ByteAppender()
-        ba.Append(15)
+        ba.Append(CByte(MSGTypes.UploadFail))
         ba.Append(",")
         ba.Append(Application & ",")
         ba.Append(filename & ",")
@@ -102,7 +100,7 @@ Public Class ProtocolBuilder
 
     Public Shared Function BuildFileSend(fi As IO.FileInfo, islastfile As Boolean, totalsize As Long, Application As String) As CR.Bytes.ByteAppender
         Dim ba As New CR.Bytes.ByteAppender()
-        ba.Append(3)
+        ba.Append(CByte(MSGTypes.Sending_File))
         ba.Append(",")
         ba.Append(Application & ",")
         ba.Append(fi.Name & ",")
@@ -119,7 +117,7 @@ Public Class ProtocolBuilder
 
     Public Shared Function BuildAreFilesReadyRequest(args As BuilderArgs) As CR.Bytes.ByteAppender
         Dim ba As New CR.Bytes.ByteAppender()
-        ba.Append(1)
+        ba.Append(CByte(MSGTypes.Are_Files_Ready))
         ba.Append(",")
         ba.Append(args.Application & ",")
         ba.Append(args.filename & ",")
@@ -134,7 +132,7 @@ Public Class ProtocolBuilder
 
     Public Shared Function BuildFileAreReadyReply(totalUploadsize As Long, Application As String) As CR.Bytes.ByteAppender
         Dim ba As New CR.Bytes.ByteAppender()
-        ba.Append(2)
+        ba.Append(CByte(MSGTypes.Files_are_Ready))
         ba.Append(",")
         ba.Append(Application & ",")
         ba.Append(",")
@@ -149,7 +147,7 @@ Public Class ProtocolBuilder
 
     Public Shared Function BuildClientReadyReply(args As BuilderArgs) As CR.Bytes.ByteAppender
         Dim ba As New CR.Bytes.ByteAppender()
-        ba.Append(4)
+        ba.Append(CByte(MSGTypes.ClientReady))
         ba.Append(",")
         ba.Append(args.Application & ",")
         ba.Append(",")
@@ -165,7 +163,7 @@ Public Class ProtocolBuilder
     Public Class Upgrader
         Public Shared Function BuildFileSend(fi As IO.FileInfo, islastfile As Boolean, totalsize As Long, Application As String) As CR.Bytes.ByteAppender
             Dim ba As New CR.Bytes.ByteAppender()
-            ba.Append(9)
+            ba.Append(CByte(MSGTypes.Sending_Upgrader_File))
             ba.Append(",")
             ba.Append(Application & ",")
             ba.Append(fi.Name & ",")
@@ -183,7 +181,7 @@ Public Class ProtocolBuilder
         Public Shared Function BuildAreFilesReadyRequest(args As BuilderArgs) As CR.Bytes.ByteAppender
 
             Dim ba As New CR.Bytes.ByteAppender()
-            ba.Append(6)
+            ba.Append(CByte(MSGTypes.Are_Upgrader_files_Ready))
             ba.Append(",")
             ba.Append(args.Application & ",")
             ba.Append(args.filename & ",")
@@ -198,7 +196,7 @@ Public Class ProtocolBuilder
 
         Public Shared Function BuildFileAreReadyReply(totalUploadsize As Long, Application As String) As CR.Bytes.ByteAppender
             Dim ba As New CR.Bytes.ByteAppender()
-            ba.Append(7)
+            ba.Append(CByte(MSGTypes.Upgrader_Files_Are_Ready))
             ba.Append(",")
             ba.Append(Application & ",")
             ba.Append(",")
@@ -213,7 +211,7 @@ Public Class ProtocolBuilder
 
         Public Shared Function BuildClientReadyReply(args As BuilderArgs) As CR.Bytes.ByteAppender
             Dim ba As New CR.Bytes.ByteAppender()
-            ba.Append(8)
+            ba.Append(CByte(MSGTypes.ClientReady_for_Upgrader))
             ba.Append(",")
             ba.Append(args.Application & ",")
             ba.Append(",")
@@ -228,7 +226,7 @@ Public Class ProtocolBuilder
 
         Public Shared Function BuildFilesNotReadyReply(Application As String) As CR.Bytes.ByteAppender
             Dim ba As New CR.Bytes.ByteAppender
-            ba.Append(10)
+            ba.Append(CByte(MSGTypes.Upgrade_Files_Not_Ready))
             ba.Append(",")
             ba.Append(Application & ",")
             ba.Append(",")
@@ -248,9 +246,9 @@ Public Class ProtocolBuilder
     Public Shared Function BuildClientReadyReply(version As String, isupgrader As Boolean, Application As String) As CR.Bytes.ByteAppender
         Dim ba As New CR.Bytes.ByteAppender()
         If Not isupgrader Then
-            ba.Append(4)
+            ba.Append(CByte(MSGTypes.ClientReady))
         Else
-            ba.Append(8)
+            ba.Append(CByte(MSGTypes.ClientReady_for_Upgrader))
         End If
         ba.Append(",")
         ba.Append(Application & ",")
@@ -268,7 +266,7 @@ Public Class ProtocolBuilder
 
     Public Shared Function BuildFilesNotReadyReply(Application As String) As CR.Bytes.ByteAppender
         Dim ba As New CR.Bytes.ByteAppender
-        ba.Append(5)
+        ba.Append(CByte(MSGTypes.Files_Not_Ready))
         ba.Append(",")
         ba.Append(Application & ",")
         ba.Append(",")
@@ -283,7 +281,7 @@ Public Class ProtocolBuilder
     End Function
     Public Shared Function BuildShutDownRestart(Application As String) As CR.Bytes.ByteAppender
         Dim ba As New CR.Bytes.ByteAppender
-        ba.Append(12)
+        ba.Append(CByte(MSGTypes.ShutDown_Client_and_StartInstaller))
         ba.Append(",")
         ba.Append(Application & ",")
         ba.Append(",")
@@ -318,7 +316,6 @@ Public Class ProtocolBuilder
             _ba = ba
             setLastComma()
             splitBa()
-            IsNumeric(MsgType.ToString)
         End Sub
 
         Private Sub setLastComma()
