@@ -495,8 +495,6 @@ Public Class DirectoryPathInfo
     ''' Nothing when no entry matches or DirectoryList is Nothing.
     ''' </summary>
     Public Function GetFileRequestArgs(applicationName As String, Optional testDirectoryPath As String = "") As SULogic.Protocol.BuilderArgs
-        Dim Upgraderbarg As New SULogic.Protocol.BuilderArgs(applicationName)
-
         If Not Me.DirectoryList Is Nothing Then
             For Each d In Me.DirectoryList
                 If d.Name = applicationName Then
@@ -588,7 +586,7 @@ Public Class DirectoryPathInfo
         End Sub
         ''' <summary>
         ''' The getter creates the folder it returns. When unset, the folder from
-        ''' GetAppendedirectory("UpgradeTest") on FileDirectory is created and returned; with
+        ''' GetAppendedDirectory("UpgradeTest") on FileDirectory is created and returned; with
         ''' FileDirectory blank, "" is returned and nothing is created.
         ''' </summary>
         Public Property TestDirectoryPath As String
@@ -596,7 +594,7 @@ Public Class DirectoryPathInfo
                 If _TestDirectoryPath = "" Then
                     If _FileDirectory <> "" Then
 
-                        Dim newdir = New DirectoryInfo(_FileDirectory).GetAppendedirectory("UpgradeTest")
+                        Dim newdir = New DirectoryInfo(_FileDirectory).GetAppendedDirectory("UpgradeTest")
                         newdir.Create()
                         Return newdir.FullName
                     Else
@@ -954,14 +952,14 @@ Public Class DirectoryPathInfo
             Next
             Dim afiles = GetFilescorrectextension()
 
-            Dim str As FileInfo
+            Dim fileinf As FileInfo
             For Each f In afiles
-                str = New FileInfo(f)
+                fileinf = New FileInfo(f)
 
-                If strlist.Contains(str.Name) Then
+                If strlist.Contains(fileinf.Name) Then
                     Continue For
                 Else
-                    _AllExcludeFilesList.Add(str.Name)
+                    _AllExcludeFilesList.Add(fileinf.Name)
                 End If
             Next
 

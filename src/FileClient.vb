@@ -664,7 +664,7 @@ Public Class FileClient
             Try
                 If fl.Exists Then
                     parent.LogInDebug("Copying " & fl.Name & " new length " & fileba.Length & " was  " & fl.Length)
-                    Dim dir = fl.GetAppendedirectory(LASTVERSION)
+                    Dim dir = fl.GetAppendedDirectory(LASTVERSION)
                     Directory.CreateDirectory(dir.FullName)
                     Try
                         fl.CopyToDirOverwrite(dir)

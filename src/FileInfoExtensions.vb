@@ -20,7 +20,7 @@ Module FileInfoExtensions
 
 
     <System.Runtime.CompilerServices.Extension()>
-    Public Function GetAppendedirectory(ByVal fi As FileInfo, dir As String) As DirectoryInfo
+    Public Function GetAppendedDirectory(ByVal fi As FileInfo, dir As String) As DirectoryInfo
         Return New DirectoryInfo(Path.Combine(fi.DirectoryName, dir))
     End Function
 
