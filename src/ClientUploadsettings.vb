@@ -28,7 +28,6 @@ Public Class ClientUploadsettings
     End Function
 
     Public Sub Serialise()
-        Dim di As New DirectoryPathInfo
         Dim mpath = Path.Combine(DirectoryPathInfo.UpgraderSettingsPath, "UpgraderClientSettings.xml", "")
         _ser.Path = mpath
         _ser.Serialise(Me)

@@ -18,14 +18,14 @@ Public Class Events
         'to wait on and/or signal the named synchronization event.
         'For more information, see the AddAccessRule samples.
 
-        Dim mutexSecurity = New EventWaitHandleAccessRule(
+        Dim accessRule = New EventWaitHandleAccessRule(
            everyoneIdentity,
            EventWaitHandleRights.Synchronize Or EventWaitHandleRights.Modify,
            AccessControlType.Allow)
 
         ' Synchronize lets any user wait and Modify lets any user call Set.
         Dim createSecurity = New EventWaitHandleSecurity()
-        createSecurity.AddAccessRule(mutexSecurity)
+        createSecurity.AddAccessRule(accessRule)
 
         Try
 

@@ -2,7 +2,7 @@ Namespace Logging
 Public Class RegClientLogger
     Inherits CR.Logging.FileLogger
     Private Shared _inst As RegClientLogger
-    Private _logfilpath As String = ""
+    Private _logFilePath As String = ""
     Public Sub New()
     End Sub
     Public Overloads Shared ReadOnly Property Inst As RegClientLogger
@@ -32,12 +32,12 @@ Public Class RegClientLogger
     Public Overrides ReadOnly Property Directorypath As String
         Get
             Dim logDirectory As String = DirectoryPathInfo.UpgraderSettingsPath
-            If _logfilpath = "" Then
-                _logfilpath = IO.Path.Combine(logDirectory, "Logfiles")
-                _logfilpath = IO.Path.Combine(_logfilpath, "Registration")
-                IO.Directory.CreateDirectory(_logfilpath)
+            If _logFilePath = "" Then
+                _logFilePath = IO.Path.Combine(logDirectory, "Logfiles")
+                _logFilePath = IO.Path.Combine(_logFilePath, "Registration")
+                IO.Directory.CreateDirectory(_logFilePath)
             End If
-            Return _logfilpath
+            Return _logFilePath
         End Get
     End Property
 
@@ -65,15 +65,15 @@ Public Class UpgradeLogger
             Return _inst
         End Get
     End Property
-    Private _logfilpath As String
+    Private _logFilePath As String
     Public Overrides ReadOnly Property Directorypath As String
         Get
             Dim logDirectory As String = DirectoryPathInfo.UpgraderSettingsPath
-            If _logfilpath = "" Then
-                _logfilpath = IO.Path.Combine(logDirectory, "Logfiles")
-                IO.Directory.CreateDirectory(_logfilpath)
+            If _logFilePath = "" Then
+                _logFilePath = IO.Path.Combine(logDirectory, "Logfiles")
+                IO.Directory.CreateDirectory(_logFilePath)
             End If
-            Return _logfilpath
+            Return _logFilePath
         End Get
     End Property
 

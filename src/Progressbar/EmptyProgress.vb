@@ -57,8 +57,8 @@ Public Class EmptyProgress
     ''' always empty here.
     ''' </summary>
     Public Sub AfterFinalShutdown() Implements FileClient.IGrandParent.AfterFinalShutdown
-        Dim it As Boolean
-        _PbApp.Trystartupservice(_args.ServiceRestartName,it)
+        Dim failed As Boolean
+        _PbApp.Trystartupservice(_args.ServiceRestartName,failed)
     End Sub
 #End Region
 

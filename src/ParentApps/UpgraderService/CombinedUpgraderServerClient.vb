@@ -18,12 +18,12 @@ Public Class CombinedUpgraderServerClient
 
         _serverApp.Init(logger, frm)
 
-        Dim clientgsettings = ClientUploadsettings.Deserialise()
+        Dim clientSettings = ClientUploadsettings.Deserialise()
         Dim dirInfo = DirectoryPathInfo.Deserialise(False, False)
 
         ' With RunServiceAsClient false a plain ShellParent is kept, otherwise an
         ' UpgraderServiceClient replaces the one created at construction.
-        If Not clientgsettings.RunServiceAsClient Then
+        If Not clientSettings.RunServiceAsClient Then
             _UpgraderClientApp = New ShellParent
         Else
             _UpgraderClientApp = New UpgraderServiceClient
